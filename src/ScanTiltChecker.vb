@@ -1011,7 +1011,11 @@ Public Class ScanTiltChecker
                           "https://selraren.example/license.php" & vbCrLf & vbCrLf & _
                           "伝票番号欄に「TRIAL」と入力してください。", _
                           "お試しライセンス取得", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-            Process.Start(New ProcessStartInfo("https://selraren.example/license.php") With {.UseShellExecute = True})
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                Process.Start(New ProcessStartInfo("https://selraren.example/license.php") With {.UseShellExecute = True})
+            Else
+                Process.Start("xdg-open", "https://selraren.example/license.php")
+            End If
         End If
 
         ' ライセンスキーの入力・検証処理
@@ -1057,7 +1061,11 @@ Public Class ScanTiltChecker
         If MessageBox.Show("ライセンス申請サイトを開きますか？" & vbCrLf & vbCrLf & _
                           "https://selraren.example/license.php", _
                           "ライセンス申請", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-            Process.Start(New ProcessStartInfo("https://selraren.example/license.php") With {.UseShellExecute = True})
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                Process.Start(New ProcessStartInfo("https://selraren.example/license.php") With {.UseShellExecute = True})
+            Else
+                Process.Start("xdg-open", "https://selraren.example/license.php")
+            End If
         End If
 
         ' ライセンスキーの入力・検証処理
