@@ -579,6 +579,9 @@ Public Class ScanTiltChecker
             _lines.Clear()
             ' A grabbed line is already out of _lines, so Esc during a grab discards it too.
             _isDragging = False
+            _grabbingStart = False
+            _grabbingEnd = False
+            _grabbingCenter = False
             Me.Invalidate()
         ElseIf e.Control AndAlso e.KeyCode = Keys.Q Then
             ' --- 透過（パススルー）の切り替え ---
