@@ -49,7 +49,7 @@ Public Class ScanTiltChecker
             ' match wins.
             For Each runningProcess As Process In Process.GetProcessesByName(_currentProcess.ProcessName)
                 If runningProcess.Id <> _currentProcess.Id Then
-                    WindowsApi.ShowWindowAsync(runningProcess.MainWindowHandle, 9)
+                    WindowsApi.ShowWindowAsync(runningProcess.MainWindowHandle, WindowsApi.SW_RESTORE)
                     WindowsApi.SetForegroundWindow(runningProcess.MainWindowHandle)
                     Exit For
                 End If
@@ -146,11 +146,11 @@ Public Class ScanTiltChecker
         If _set.MousePassThrough Then
             ' Ctrlキーの押下と、透過状態を正確に検知
             Dim _ctrlDown As Boolean = (WindowsApi.GetAsyncKeyState(Keys.ControlKey) And &H8000) <> 0
-            ' Index -20 selects the extended window style. Bit &H20 is the flag this class sets
-            ' and clears for click-through, so reading it tells whether clicks currently pass
-            ' through.
-            Dim _exStyle As Integer = WindowsApi.GetWindowLong(Me.Handle, -20)
-            Dim _isPassThrough As Boolean = (_exStyle And &H20) <> 0
+            ' GWL_EXSTYLE selects the extended window style. WS_EX_TRANSPARENT is the flag this
+            ' class sets and clears for click-through, so reading it tells whether clicks currently
+            ' pass through.
+            Dim _exStyle As Integer = WindowsApi.GetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE)
+            Dim _isPassThrough As Boolean = (_exStyle And WindowsApi.WS_EX_TRANSPARENT) <> 0
 
             If _ctrlDown Then
                 ' 【Ctrl押下時】透過を一時解除して操作を受け付ける
@@ -158,7 +158,7 @@ Public Class ScanTiltChecker
                     ' While Ctrl is held, the flag is removed so the overlay can take clicks and
                     ' keys. This only happens on the transition, so the window is not pulled to
                     ' the front on every tick.
-                    WindowsApi.SetWindowLong(Me.Handle, -20, _exStyle And Not &H20)
+                    WindowsApi.SetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE, _exStyle And Not WindowsApi.WS_EX_TRANSPARENT)
                     WindowsApi.SetForegroundWindow(Me.Handle)
                     Me.Invalidate()
                 End If
@@ -167,7 +167,7 @@ Public Class ScanTiltChecker
                 If Not _isPassThrough Then
                     ' Re-added on every tick where it is missing, so clearing it while Ctrl is up
                     ' is undone within 50 ms.
-                    WindowsApi.SetWindowLong(Me.Handle, -20, _exStyle Or &H20)
+                    WindowsApi.SetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE, _exStyle Or WindowsApi.WS_EX_TRANSPARENT)
                 End If
             End If
         End If
@@ -208,14 +208,14 @@ Public Class ScanTiltChecker
 
     ' マウススルー操作関数
     Private Sub UpdateMouseThrough()
-        ' Only the &H20 bit changes; the other extended style bits are kept.
-        Dim _style As Integer = WindowsApi.GetWindowLong(Me.Handle, -20)
+        ' Only the WS_EX_TRANSPARENT bit changes; the other extended style bits are kept.
+        Dim _style As Integer = WindowsApi.GetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE)
         If _set.MousePassThrough Then
             ' 透過ON
-            WindowsApi.SetWindowLong(Me.Handle, -20, _style Or &H20)
+            WindowsApi.SetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE, _style Or WindowsApi.WS_EX_TRANSPARENT)
         Else
             ' 透過OFF（通常に戻す時は透過フラグを外す）
-            WindowsApi.SetWindowLong(Me.Handle, -20, _style And Not &H20)
+            WindowsApi.SetWindowLong(Me.Handle, WindowsApi.GWL_EXSTYLE, _style And Not WindowsApi.WS_EX_TRANSPARENT)
         End If
     End Sub
 
