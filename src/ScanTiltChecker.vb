@@ -346,7 +346,7 @@ Public Class ScanTiltChecker
             Using _penBold As New Pen(Color.FromArgb(180, _gridColor), 1.5F)
                 ' Only the normal pen gets the dash style, so bold lines are always solid. The
                 ' stored integer maps to DashStyle as the menu sets it: 0 solid, 1 dash, 2 dot.
-                _penNormal.DashStyle = CType(_set.GridDashStyle, System.Drawing.Drawing2D.DashStyle)
+                _penNormal.DashStyle = CType(_set.GridDashStyle, DashStyle)
 
                 Dim _cx As Single = Me.ClientSize.Width / 2.0F
                 Dim _cy As Single = Me.ClientSize.Height / 2.0F
@@ -471,7 +471,7 @@ Public Class ScanTiltChecker
             _startPoint = e.Location
             ' 初期角度が設定されている場合は、ドラッグ開始時点からその角度をロックしておく
             If _set.InitialAngle IsNot Nothing Then
-                Dim _rad As Double = CDbl(_set.InitialAngle) * Math.PI / 180.0
+                Dim _rad As Double = _set.InitialAngle.Value * Math.PI / 180.0
                 ' The end is seeded 50 px along the set angle, above the 10 px minimum, so a line
                 ' at that angle shows at once. At 30 degrees this gives (x + 43.3, y - 25).
                 _currentPointF = New PointF(CSng(e.X + 50 * Math.Cos(_rad)), CSng(e.Y - 50 * Math.Sin(_rad)))
@@ -509,12 +509,12 @@ Public Class ScanTiltChecker
                 If _set.InitialAngle Is Nothing Then
                     ' 自由モード
                     _currentPointF = e.Location
-                ElseIf CDbl(_set.InitialAngle) = 0 Then
+                ElseIf _set.InitialAngle.Value = 0 Then
                     ' 水平指定（0度）
                     _currentPointF = New PointF(e.X, _startPoint.Y)
                 Else
                     ' 斜線指定（n度）：マウスの動きを、開始点と感度を維持したまま「道筋」に投影する
-                    Dim _rad As Double = CDbl(_set.InitialAngle) * Math.PI / 180.0
+                    Dim _rad As Double = _set.InitialAngle.Value * Math.PI / 180.0
                     Dim _cos As Double = Math.Cos(_rad)
                     ' The sine is negated because screen Y grows downward, so (_cos, _sin) is a
                     ' unit vector pointing up and right for positive angles.
@@ -702,9 +702,8 @@ Public Class ScanTiltChecker
         Dim _itemTol As New ToolStripMenuItem("許容誤差入力...")
         _itemTol.Enabled = IsAuthenticated
         AddHandler _itemTol.Click, Sub(sender, e)
-                                       Dim _f As String = "F" & _set.AngleDecimalPlaces.ToString()
                                        Dim _val As Double
-                                       If Double.TryParse(GetSafeInput("判定OKとする最大角度(度)を入力してください", "設定", _set.Tolerance.ToString(_f)), _val) Then
+                                       If Double.TryParse(GetSafeInput("判定OKとする最大角度(度)を入力してください", "設定", _set.Tolerance.ToString("F" & _set.AngleDecimalPlaces)), _val) Then
                                            _set.Tolerance = _val
                                            Me.Invalidate()
                                        End If
