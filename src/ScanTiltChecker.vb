@@ -316,9 +316,9 @@ Public Class ScanTiltChecker
                     Dim _fmt As String = "F" & _set.AngleDecimalPlaces.ToString()
                     ' The format is "F" plus AngleDecimalPlaces, so "F2" gives "3.14°", the same
                     ' precision the epsilon above is based on.
-                    Dim _ang As String = _angle.ToString(_fmt) & "°"
+                    Dim _angleText As String = _angle.ToString(_fmt) & "°"
 
-                    Dim _stS As SizeF = g.MeasureString(_ang, _fontBig)
+                    Dim _textSize As SizeF = g.MeasureString(_angleText, _fontBig)
                     ' 線の中心座標を計算
                     Dim _midX As Single = (p1.X + p2.X) / 2.0F
                     Dim _midY As Single = (p1.Y + p2.Y) / 2.0F
@@ -327,8 +327,8 @@ Public Class ScanTiltChecker
 
                     ' The label sits 34 px above the midpoint. A black copy is drawn 1 px right
                     ' and 1 px below the coloured one as a shadow.
-                    g.DrawString(_ang, _fontBig, Brushes.Black, _midX - (_stS.Width / 2.0F) + 1, _textY)
-                    g.DrawString(_ang, _fontBig, _textBrush, _midX - (_stS.Width / 2.0F), _textY - 1)
+                    g.DrawString(_angleText, _fontBig, Brushes.Black, _midX - (_textSize.Width / 2.0F) + 1, _textY)
+                    g.DrawString(_angleText, _fontBig, _textBrush, _midX - (_textSize.Width / 2.0F), _textY - 1)
                 End Using
             End Using
         End Using
@@ -362,39 +362,39 @@ Public Class ScanTiltChecker
                 ' x 20) = -960, so one line always passes through the centre (0). The bold count
                 ' starts at this first line, so bold lines fall on every GridBoldInterval-th line
                 ' from the edge, not from the centre.
-                Dim _maxD As Integer = -(_bound * _set.GridBaseSize) ' マイナス側（左上・右上）の限界座標
+                Dim _minD As Integer = -(_bound * _set.GridBaseSize) ' マイナス側（左上・右上）の限界座標
 
                 ' --- 垂直線（V）：回転の軸中心の描画 ---
-                Dim _st1 As GraphicsState = g.Save()
+                Dim _vState As GraphicsState = g.Save()
                 ' Translating to the client centre before rotating makes the grid turn about the
                 ' middle of the window. Save/Restore keeps the vertical rotation from affecting
                 ' the horizontal set.
                 g.TranslateTransform(_cx, _cy)
                 If _set.GridAngleV <> 0 Then g.RotateTransform(CSng(_set.GridAngleV))
 
-                Dim _gIdx As Integer = 0
+                Dim _vIndex As Integer = 0
                 ' 比較するとマイナス値になるため正しくループに入るように符号を反転させる
-                For dx As Integer = _maxD To _maxR Step _set.GridBaseSize
+                For dx As Integer = _minD To _maxR Step _set.GridBaseSize
                     ' A GridBoldInterval of 0 or less turns bold lines off, and checking it first
                     ' avoids Mod by zero.
-                    Dim _isBold As Boolean = (_set.GridBoldInterval > 0) AndAlso (_gIdx Mod _set.GridBoldInterval = 0)
+                    Dim _isBold As Boolean = (_set.GridBoldInterval > 0) AndAlso (_vIndex Mod _set.GridBoldInterval = 0)
                     g.DrawLine(If(_isBold, _penBold, _penNormal), dx, -_maxR, dx, _maxR)
-                    _gIdx += 1
+                    _vIndex += 1
                 Next
-                g.Restore(_st1)
+                g.Restore(_vState)
 
                 ' --- 水平線（H）：回転の軸中心の描画 ---
-                Dim _st2 As GraphicsState = g.Save()
+                Dim _hState As GraphicsState = g.Save()
                 g.TranslateTransform(_cx, _cy)
                 If _set.GridAngleH <> 0 Then g.RotateTransform(CSng(_set.GridAngleH))
 
-                Dim _gIdx2 As Integer = 0
-                For dy As Integer = _maxD To _maxR Step _set.GridBaseSize
-                    Dim _isBold As Boolean = (_set.GridBoldInterval > 0) AndAlso (_gIdx2 Mod _set.GridBoldInterval = 0)
+                Dim _hIndex As Integer = 0
+                For dy As Integer = _minD To _maxR Step _set.GridBaseSize
+                    Dim _isBold As Boolean = (_set.GridBoldInterval > 0) AndAlso (_hIndex Mod _set.GridBoldInterval = 0)
                     g.DrawLine(If(_isBold, _penBold, _penNormal), -_maxR, dy, _maxR, dy)
-                    _gIdx2 += 1
+                    _hIndex += 1
                 Next
-                g.Restore(_st2)
+                g.Restore(_hState)
             End Using
         End Using
     End Sub
@@ -543,15 +543,15 @@ Public Class ScanTiltChecker
     Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
         If e.Button = Windows.Forms.MouseButtons.Left AndAlso _isDragging Then
 
-            Dim _ndata As LineData = Nothing
+            Dim _line As LineData = Nothing
             If Not (_grabbingStart Or _grabbingEnd Or _grabbingCenter) Then
-                _ndata.StartPoint = _startPoint
-                _ndata.EndPoint = _currentPointF
+                _line.StartPoint = _startPoint
+                _line.EndPoint = _currentPointF
             Else
-                _ndata.StartPoint = _fixedStart
-                _ndata.EndPoint = _fixedEnd
+                _line.StartPoint = _fixedStart
+                _line.EndPoint = _fixedEnd
             End If
-            _lines.Add(_ndata)
+            _lines.Add(_line)
 
             ' 未認証の場合は1本だけ残す（トライアル時は2本目以降を追加可能）
             If Not IsAuthenticated Then
