@@ -182,7 +182,7 @@ Public Class ScanTiltChecker
             Case LicenseManager.LicenseStatus.Full
                 _licText = ""
             Case LicenseManager.LicenseStatus.TrialActive
-                ' License.dat から発行日を取得して残日数を算出
+                ' ScanTiltChecker.lic から発行日を取得して残日数を算出
                 Dim _licData As LicenseData = SettingsManager.LoadLicenseFromFile()
                 ' Falls back to 30 when the issue date is missing or cannot be parsed. Elapsed
                 ' days are rounded down, so issuing 10.6 days ago leaves 20, and the count never
@@ -869,19 +869,19 @@ Public Class ScanTiltChecker
                                                                 _set.GridDashStyle = 1
                                                                 Me.Invalidate()
                                                             End Sub)
-        Dim _itemPoint As New ToolStripMenuItem("点線", Nothing, Sub(sender, e)
-                                                                 _set.GridDashStyle = 2
-                                                                 Me.Invalidate()
-                                                             End Sub)
+        Dim _itemDot As New ToolStripMenuItem("点線", Nothing, Sub(sender, e)
+                                                                _set.GridDashStyle = 2
+                                                                Me.Invalidate()
+                                                            End Sub)
 
         ' グリッドの実線や破線はすべて有料ライセンス（Full）でのみ許可
         _itemSolid.Enabled = (_licStatus = LicenseManager.LicenseStatus.Full)
         _itemDash.Enabled = (_licStatus = LicenseManager.LicenseStatus.Full)
-        _itemPoint.Enabled = (_licStatus = LicenseManager.LicenseStatus.Full)
+        _itemDot.Enabled = (_licStatus = LicenseManager.LicenseStatus.Full)
 
         _menuGridDash.DropDownItems.Add(_itemSolid)
         _menuGridDash.DropDownItems.Add(_itemDash)
-        _menuGridDash.DropDownItems.Add(_itemPoint)
+        _menuGridDash.DropDownItems.Add(_itemDot)
         _menuGrid.DropDownItems.Add(_menuGridDash)
 
         _menu.Items.Add(_menuGrid)
