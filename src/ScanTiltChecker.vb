@@ -862,15 +862,15 @@ Public Class ScanTiltChecker
         Dim _menuGridDash As New ToolStripMenuItem("グリッドの線種")
 
         Dim _itemSolid As New ToolStripMenuItem("実線", Nothing, Sub(sender, e)
-                                                                _set.GridDashStyle = 0
+                                                                _set.GridDashStyle = DashStyle.Solid
                                                                 Me.Invalidate()
                                                             End Sub)
         Dim _itemDash As New ToolStripMenuItem("破線", Nothing, Sub(sender, e)
-                                                                _set.GridDashStyle = 1
+                                                                _set.GridDashStyle = DashStyle.Dash
                                                                 Me.Invalidate()
                                                             End Sub)
         Dim _itemDot As New ToolStripMenuItem("点線", Nothing, Sub(sender, e)
-                                                                _set.GridDashStyle = 2
+                                                                _set.GridDashStyle = DashStyle.Dot
                                                                 Me.Invalidate()
                                                             End Sub)
 
